@@ -1,0 +1,3 @@
+''' <summary>Shows Google's consent page, where the user lets MPGCal use their calendar.</summary>
+Public Class MPBrowser
+End Class
