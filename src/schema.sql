@@ -8,8 +8,8 @@ CREATE TABLE Referrals (ReferralGUID uuid PRIMARY KEY, ReferredBy text);
 CREATE TABLE Locations (LabelID integer PRIMARY KEY, Location text);
 CREATE TABLE Appointments (AppointmentGUID uuid PRIMARY KEY, TypeID integer DEFAULT 0, PractitionerID integer,
   AppointmentDate timestamp, AppointmentStartTime timestamp, AppointmentEndTime timestamp,
-  AppointmentLastUpdated timestamp DEFAULT now(), AppointmentCancelled boolean DEFAULT false, Client uuid REFERENCES Clients,
-  LabelID integer, AppointmentNotes text DEFAULT '', AppointmentItemGUID uuid REFERENCES Items,
-  AppointmentReferralGUID uuid REFERENCES Referrals);
-CREATE TABLE Email (EmailGUID uuid PRIMARY KEY, Client uuid REFERENCES Clients, EmailAddress text, PrimaryEmail boolean);
+  AppointmentLastUpdated timestamp DEFAULT now(), AppointmentCancelled boolean DEFAULT false, Client uuid,
+  LabelID integer, AppointmentNotes text DEFAULT '', AppointmentItemGUID uuid,
+  AppointmentReferralGUID uuid);
+CREATE TABLE Email (EmailGUID uuid PRIMARY KEY, Client uuid, EmailAddress text, PrimaryEmail boolean);
 CREATE TABLE GEvent (AppointmentGUID uuid PRIMARY KEY, GEventID text);

@@ -14,7 +14,7 @@ if [ ! -f stubs/certs/server.pfx ]; then
   cd ../..
 fi
 cert-sync --user stubs/certs/ca.crt > /dev/null
-pg_ctlcluster 15 main start 2> /dev/null || true
+pg_ctlcluster 15 main start > /dev/null 2>&1 || true
 su postgres -c "psql -q" <<'SQL'
 DROP DATABASE IF EXISTS mpgcal;
 DROP ROLE IF EXISTS mpgcal;

@@ -122,16 +122,24 @@ Namespace DevExpress.Xpo
             Dim result As New List(Of XPLiteObject)
             For Each row In rows
                 Dim o = Objects.FirstOrDefault(Function(x) x.GetType() Is type AndAlso Equals(keyProp.GetValue(x), row(keyProp.Name)))
+                Dim old As Object() = Nothing
                 If o Is Nothing Then
                     o = Activator.CreateInstance(type, Me)
-                    For Each p In Columns(type)
-                        Dim value = row(p.Name)
-                        If value Is DBNull.Value Then Continue For
-                        If GetType(XPLiteObject).IsAssignableFrom(p.PropertyType) Then value = GetObjectByKey(p.PropertyType, value)
-                        p.SetValue(o, value)
-                    Next
-                    _committed(o) = ColumnValues(o)
+                ElseIf Not _committed.TryGetValue(o, old) OrElse Not ColumnValues(o).SequenceEqual(old) Then
+                    result.Add(o)
+                    Continue For
                 End If
+                ' A row read again refreshes its object, unless that holds changes not committed yet.
+                For Each p In Columns(type)
+                    Dim value = row(p.Name)
+                    If value Is DBNull.Value Then
+                        value = Nothing
+                    ElseIf GetType(XPLiteObject).IsAssignableFrom(p.PropertyType) Then
+                        value = GetObjectByKey(p.PropertyType, value)
+                    End If
+                    p.SetValue(o, value)
+                Next
+                _committed(o) = ColumnValues(o)
                 result.Add(o)
             Next
             Return result
