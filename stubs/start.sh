@@ -6,7 +6,7 @@ set -e
 cd "$(dirname "$0")/.."
 if [ ! -f stubs/certs/server.pfx ]; then
   mkdir -p stubs/certs && cd stubs/certs
-  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj /CN=MPGCal-local-CA -keyout ca.key -out ca.crt
+  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=MPGCal local CA $(date +%s)" -keyout ca.key -out ca.crt
   openssl req -newkey rsa:2048 -nodes -subj /CN=www.googleapis.com -keyout server.key -out server.csr
   echo subjectAltName=DNS:oauth2.googleapis.com,DNS:www.googleapis.com > san.ext
   openssl x509 -req -days 3650 -in server.csr -CA ca.crt -CAkey ca.key -CAcreateserial -extfile san.ext -out server.crt
