@@ -32,7 +32,7 @@ Module GoogleServer
         Console.WriteLine($"Google server stand-in on 127.0.0.1:{args(0)}, calendars: {String.Join(", ", Calendars.Keys)}")
         Do
             Dim client = listener.AcceptTcpClient()
-            Task.Run(Sub() Serve(client))
+            Call New Threading.Thread(Sub() Serve(client)).Start()
         Loop
     End Sub
 
