@@ -10,14 +10,20 @@ Namespace DevExpress.Xpo
         ReadOnly Property ConnectionString As String
     End Interface
 
-    Public Class XpoDefault
+    Public Class SimpleDataLayer
         Implements IDataLayer
-        Public Shared Property DataLayer As IDataLayer
+        Public Sub New(connectionString As String)
+            Me.ConnectionString = connectionString
+        End Sub
         Public ReadOnly Property ConnectionString As String Implements IDataLayer.ConnectionString
+    End Class
+
+    Public Class XpoDefault
+        Public Shared Property DataLayer As IDataLayer
 
         ''' <summary>A data layer on the PostgreSQL database of this connection string.</summary>
         Public Shared Function GetDataLayer(connectionString As String) As IDataLayer
-            Return New XpoDefault With {._ConnectionString = connectionString}
+            Return New SimpleDataLayer(connectionString)
         End Function
     End Class
 
