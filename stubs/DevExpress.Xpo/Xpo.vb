@@ -55,7 +55,8 @@ Namespace DevExpress.Xpo
         End Sub
 
         Public Function Lookup(key As Object) As T
-            Return Find(Function(o) Equals(UnitOfWork.KeyProperty(GetType(T)).GetValue(o), key))
+            Dim keyProp = UnitOfWork.KeyProperty(GetType(T))
+            Return Find(Function(o) Equals(keyProp.GetValue(o), key))
         End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose
@@ -174,7 +175,7 @@ Namespace DevExpress.Xpo
             Using connection = Open(), transaction = connection.BeginTransaction()
                 For Each o In Objects.ToList()
                     Dim type = o.GetType(), names = Columns(type).Select(Function(p) p.Name).ToList()
-                    Dim keyName = KeyProperty(type).Name, values = ColumnValues(o), old As Object() = Nothing
+                    Dim keyProp = KeyProperty(type), keyName = keyProp.Name, values = ColumnValues(o), old As Object() = Nothing
                     Dim key = values(names.IndexOf(keyName))
                     _committed.TryGetValue(o, old)
                     If Deleted.Contains(o) Then
@@ -185,7 +186,7 @@ Namespace DevExpress.Xpo
                         Command($"INSERT INTO {type.Name} ({String.Join(", ", names)}) VALUES ({String.Join(", ", names.Select(Function(n, i) "@p" & i))})",
                                 connection, values).ExecuteNonQuery()
                         ' A row inserted again after raw SQL deleted it replaces the object that stood for the old row.
-                        Objects.RemoveAll(Function(x) x IsNot o AndAlso x.GetType() Is type AndAlso Equals(ToColumn(KeyProperty(type).GetValue(x)), key))
+                        Objects.RemoveAll(Function(x) x IsNot o AndAlso x.GetType() Is type AndAlso Equals(ToColumn(keyProp.GetValue(x)), key))
                     Else
                         Dim changed = Enumerable.Range(0, names.Count).Where(Function(i) Not Equals(values(i), old(i))).ToList()
                         If changed.Count = 0 Then Continue For
