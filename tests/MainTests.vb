@@ -210,6 +210,7 @@ Public Class MainTests
             Dim changed = uow.GetObjectByKey(Of Appointments)(appointment.AppointmentGUID)
             changed.AppointmentCancelled = False
             changed.LabelID = Nothing
+            changed.AppointmentNotes = Nothing
             uow.CommitChanges()
         End Using
         view.Run(Sub() gcal.AddOrUpdateAppointment(appointment.AppointmentGUID))
@@ -218,6 +219,19 @@ Public Class MainTests
         Assert.Equal(appointment.Client.ClientFirstLastName, updated.Summary)
         Assert.Null(updated.ColorId)
         Assert.Equal("Location Not Set", updated.Location)
+        Assert.StartsWith("Notes: None" & vbCrLf, updated.Description)
+
+        ' Saved while a full sync that takes it still runs: the save waits for the sync, and one event is sent.
+        Dim syncing = Connect(NewUser(), view), savedDuringSync, alsoSynced As Appointments
+        Using uow As New UnitOfWork(XpoDefault.DataLayer)
+            savedDuringSync = NewAppointment(uow, syncing.UserID, 1)
+            alsoSynced = NewAppointment(uow, syncing.UserID, 2)
+            uow.CommitChanges()
+        End Using
+        syncing.ProcessCal(False)
+        view.Run(Sub() syncing.AddOrUpdateAppointment(savedDuringSync.AppointmentGUID))
+        Assert.Equal(GEventId(savedDuringSync), Assert.Single(AllEvents(syncing), Function(e) e.Summary = savedDuringSync.Client.ClientFirstLastName).Id)
+        Assert.NotNull(GEventId(alsoSynced))
     End Sub
 
     <Fact>
