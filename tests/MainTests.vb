@@ -221,7 +221,7 @@ Public Class MainTests
         Assert.Equal("Location Not Set", updated.Location)
         Assert.StartsWith("Notes: None" & vbCrLf, updated.Description)
 
-        ' Saved while a full sync that takes it still runs: the save waits for the sync, and one event is sent.
+        ' Saved while a full sync that takes it is sending: the save waits for the sync, and one event is sent.
         Dim syncing = Connect(NewUser(), view), savedDuringSync, alsoSynced As Appointments
         Using uow As New UnitOfWork(XpoDefault.DataLayer)
             savedDuringSync = NewAppointment(uow, syncing.UserID, 1)
@@ -229,6 +229,7 @@ Public Class MainTests
             uow.CommitChanges()
         End Using
         syncing.ProcessCal(False)
+        Assert.True(SpinWait.SpinUntil(Function() view.Messages.Contains("Inserting Appointments in Google Calendar..."), 60000))
         view.Run(Sub() syncing.AddOrUpdateAppointment(savedDuringSync.AppointmentGUID))
         Assert.Equal(GEventId(savedDuringSync), Assert.Single(AllEvents(syncing), Function(e) e.Summary = savedDuringSync.Client.ClientFirstLastName).Id)
         Assert.NotNull(GEventId(alsoSynced))
